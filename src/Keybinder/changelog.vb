@@ -26,10 +26,14 @@ Public Class changelog
     Private Sub BackgroundWorker1_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
 
         Try
+            ' The target folder may not exist yet.
+            System.IO.Directory.CreateDirectory(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\SelroFen\Keybinder")
             Dim webClient As New System.Net.WebClient
 
-            webClient.DownloadFile(New System.Uri("http://downloads.example/dl/Programme/changelog.txt"),
-                                   System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\SelroFen\Keybinder\changelog.txt")
+            ' DownloadFile deletes the target when the download fails, and with it the saved copy;
+            ' the file is written only once the whole changelog has arrived.
+            System.IO.File.WriteAllBytes(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\SelroFen\Keybinder\changelog.txt",
+                                         webClient.DownloadData(New System.Uri("http://downloads.example/dl/Programme/changelog.txt")))
         Catch ex As Exception
             RichTextBox1.Text = "Changelog konnte nicht geladen werden."
         End Try

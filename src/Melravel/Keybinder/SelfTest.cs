@@ -261,8 +261,8 @@ namespace Melravel.Keybinder
                     }
 
                     // --- Gegnerdatenbank der API ---
-                    string data = Api.GetAsync("https://api.keybinder.example/enemylist.php?securekey=" + Api.Encode(
-                        (Api.GetAsync("https://api.keybinder.example/securekey.php").Result ?? "").Trim())).Result;
+                    string data = Api.GetAsync(Api.Base + "enemylist.php?securekey=" + Api.Encode(
+                        (Api.GetAsync(Api.Base + "securekey.php").Result ?? "").Trim())).Result;
                     // Only a reply starting with "[" is taken as a list; anything else fails here
                     // and skips the comparison below.
                     Check("Gegnerliste der API erreichbar", data != null && data.StartsWith("["), data == null ? "keine Antwort" : data.Length + " Zeichen");

@@ -11,7 +11,8 @@ namespace Melravel.Keybinder.App
     /// <summary>Web API access.</summary>
     internal static class Api
     {
-        public const string Base = "https://api.keybinder.example/";
+        /// <summary>Set by Settings.Load from [Update] Url.</summary>
+        public static string Base = "https://api.keybinder.example/";
         public const string UserAgent = "Mozilla/4.0 (compatible; Win32; WinHttp.WinHttpRequest.5)";
 
         static Api()

@@ -63,7 +63,7 @@ namespace Melravel.Keybinder.Config
             NameColor = Color(_ini.Read("Config", "ChatFarbe", "870c81"), "870c81");
             PrimaryColor = Color(_ini.Read("Config", "ChatFarb", "363837"), "363837");
             SecondaryColor = Color(_ini.Read("Config", "ChatHauptFarbe", "870c81"), "870c81");
-            UpdateUrl = _ini.Read("Update", "Url", "https://api.keybinder.example/").Trim();
+            UpdateUrl = App.Api.Base = _ini.Read("Update", "Url", App.Api.Base).Trim();
             // Anything other than "0" enables it, including an empty value.
             IngameEnabled = _ini.Read("Ingame", "Aktiv", "1").Trim() != "0";
             MenuKey = PrettyHotkey(_ini.Read("Ingame", "MenuTaste", "F11").Trim());

@@ -44,7 +44,7 @@ namespace Melravel.Keybinder.Features
                 long gained = ctx.Stats.Read("Hitman", moneyKey) + amount;
                 ctx.Stats.Write("Hitman", countKey, count);
                 ctx.Stats.Write("Hitman", moneyKey, gained);
-                ctx.Stats.Add("ContractGeld", amount, toDatabase: true);
+                ctx.Stats.Add("ContractGeld", amount, false);
                 ctx.Chat.Info((kill ? "Durchgeführte Contracts: {S}" : "Durchgeführte Entführungen: {S}") + ChatOutput.Number(count));
                 ctx.Chat.Info((kill ? "Verdienst durch Contracts: {S}" : "Verdienst durch Entführungen: {S}") + ChatOutput.Number(gained) + "{P}$");
             });
@@ -106,11 +106,11 @@ namespace Melravel.Keybinder.Features
 
             // Gang-Fight: Meldung an den API-Dienst des Projekts.
             log.On(@"\*Gangfight\* (.+?) startet einen Angriff auf das Gebiet (.+?) von (.+)\.", m =>
-                Api.GetAsync("https://api.binder.example/gfmessage.php?gang=" + Api.Encode(m.Groups[1].Value)
+                Api.GetAsync(Api.Base + "gfmessage.php?gang=" + Api.Encode(m.Groups[1].Value)
                     + "&gebiet=" + Api.Encode(m.Groups[2].Value) + "&fraktion=" + Api.Encode(m.Groups[3].Value)));
 
             // Viertelfight ausgebrochen: Meldung; Ein-/Austritt schaltet FLAGGENTASTE auf /takeflag.
-            log.On(@"Es ist ein Viertelfight in (.+) ausgebrochen\.", m => Api.GetAsync("https://api.binder.example/vfmessage.php?zone=" + Api.Encode(m.Groups[1].Value)));
+            log.On(@"Es ist ein Viertelfight in (.+) ausgebrochen\.", m => Api.GetAsync(Api.Base + "vfmessage.php?zone=" + Api.Encode(m.Groups[1].Value)));
             log.On(@"Du hast den aktiven Viertelfight betreten\.", _ =>
             {
                 // Repeated enter lines do not repeat the message; the flag changes only on a real

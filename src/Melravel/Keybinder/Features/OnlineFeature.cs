@@ -124,21 +124,21 @@ internal sealed class OnlineFeature : IDisposable
         {
             return;
         }
-        var key = await Api.GetAsync("https://api.binder.example/securekey.php").ConfigureAwait(false);
+        var key = await Api.GetAsync(Api.Base + "securekey.php").ConfigureAwait(false);
         // An empty or blank answer leaves the key empty, so the next call asks again.
         if (!string.IsNullOrWhiteSpace(key)) _secureKey = key.Trim();
     }
 
     private async Task LoadLastMessageIdAsync()
     {
-        var responseText = await Api.GetAsync("https://api.binder.example/get_latest_message_id.php").ConfigureAwait(false);
+        var responseText = await Api.GetAsync(Api.Base + "get_latest_message_id.php").ConfigureAwait(false);
         // A missing or non-numeric answer resets the cursor to 0.
         _lastMessageId = long.TryParse((responseText ?? "").Trim(), out var n) ? n : 0;
     }
 
     private Task ReportActiveAsync() => _ctx.Game.Current == null
         ? Task.CompletedTask
-        : Api.GetAsync($"https://api.binder.example/update_active_user.php?name={Api.Encode(_ctx.Samp.PlayerName)}&securekey={Api.Encode(_secureKey)}");
+        : Api.GetAsync(Api.Base + $"update_active_user.php?name={Api.Encode(_ctx.Samp.PlayerName)}&securekey={Api.Encode(_secureKey)}");
 
     private async Task CheckMessagesAsync()
     {
@@ -146,7 +146,7 @@ internal sealed class OnlineFeature : IDisposable
         {
             return;
         }
-        var response = await Api.GetAsync($"https://api.binder.example/get_newmessages.php?last_id={_lastMessageId}&securekey={Api.Encode(_secureKey)}&username={Api.Encode(_ctx.Samp.PlayerName)}").ConfigureAwait(false);
+        var response = await Api.GetAsync(Api.Base + $"get_newmessages.php?last_id={_lastMessageId}&securekey={Api.Encode(_secureKey)}&username={Api.Encode(_ctx.Samp.PlayerName)}").ConfigureAwait(false);
         var messages = Objects(response);
         foreach (var msg in messages)
         {
@@ -190,7 +190,7 @@ internal sealed class OnlineFeature : IDisposable
             // negative skin and the own player are skipped.
             if (player.Skin < 0 || player.Name == own) continue;
             var response = await Api.GetAsync(
-                $"https://api.binder.example/enemys.php?name={Api.Encode(player.Name)}&fraktion={player.Skin}&securekey={EnemyKey}").ConfigureAwait(false);
+                Api.Base + $"enemys.php?name={Api.Encode(player.Name)}&fraktion={player.Skin}&securekey={EnemyKey}").ConfigureAwait(false);
             sent++;
             if (response?.Trim() != "1")
             {
@@ -253,7 +253,7 @@ internal sealed class OnlineFeature : IDisposable
         // non-empty result. Because the loop body always runs once, rows is non-null afterwards.
         for (var attempt = 0; attempt < 5 && (rows == null || rows.Count == 0); attempt++)
         {
-            var response = await Api.GetAsync("https://api.binder.example/getCurrentZones.php").ConfigureAwait(false);
+            var response = await Api.GetAsync(Api.Base + "getCurrentZones.php").ConfigureAwait(false);
             rows = Objects(response).ToList();
         }
         if (rows.Count == 0) { _ctx.Chat.Info("Fehler! Bitte probiere es erneut."); return; }
@@ -285,7 +285,7 @@ internal sealed class OnlineFeature : IDisposable
     {
         var result = new List<(string Name, string Faction, int Id)>();
         await EnsureKeyAsync().ConfigureAwait(false);
-        var list = await Api.GetAsync($"https://api.binder.example/enemylist.php?securekey={Api.Encode(_secureKey)}").ConfigureAwait(false);
+        var list = await Api.GetAsync(Api.Base + $"enemylist.php?securekey={Api.Encode(_secureKey)}").ConfigureAwait(false);
         // The message is shown but the method goes on. Objects(null) yields nothing, so the result
         // is empty.
         if (list == null) _ctx.Chat.Info("Die Gegnerliste konnte nicht geladen werden.");
@@ -368,7 +368,7 @@ internal sealed class OnlineFeature : IDisposable
     /// <summary>/conline</summary>
     private async Task ActiveUsersAsync(CommandContext c)
     {
-        var response = await Api.GetAsync("https://api.binder.example/get_active_users.php").ConfigureAwait(false);
+        var response = await Api.GetAsync(Api.Base + "get_active_users.php").ConfigureAwait(false);
         if (string.IsNullOrWhiteSpace(response))
         {
             _ctx.Chat.Info("Fehler: Keine Antwort vom Server erhalten.");
@@ -426,7 +426,7 @@ internal sealed class OnlineFeature : IDisposable
         var sender = _ctx.Samp.PlayerName;
         // The own line is echoed locally before it is posted.
         _ctx.Chat.Raw($"{prefix} {{P}}{sender}: {text}");
-        await Api.GetAsync($"https://api.binder.example/add_message.php?sender={Api.Encode(sender)}&message={Api.Encode(text)}&securekey={Api.Encode(_secureKey)}").ConfigureAwait(false);
+        await Api.GetAsync(Api.Base + $"add_message.php?sender={Api.Encode(sender)}&message={Api.Encode(text)}&securekey={Api.Encode(_secureKey)}").ConfigureAwait(false);
         // The cursor is moved to the newest id the service reports, so messages up to that point
         // are not pulled again.
         await LoadLastMessageIdAsync().ConfigureAwait(false);
@@ -440,14 +440,14 @@ internal sealed class OnlineFeature : IDisposable
             : (await _ctx.Input.PlayerInputAsync("GK: ", 60_000).ConfigureAwait(false) ?? "").Trim();
         if (entered.Length == 0) return;
 
-        var response = await Api.GetAsync($"https://api.binder.example/gk.php?gk={Api.Encode(entered)}").ConfigureAwait(false);
+        var response = await Api.GetAsync(Api.Base + $"gk.php?gk={Api.Encode(entered)}").ConfigureAwait(false);
         _ctx.Chat.Info(string.IsNullOrWhiteSpace(response) ? "Es ist ein Problem aufgetreten. Bitte versuche es erneut." : response.Trim());
     }
 
     /// <summary>/befehle — command list, shown as a table dialog.</summary>
     private async Task CommandListAsync(CommandContext c)
     {
-        var response = await Api.GetAsync("https://api.binder.example/Befehle.txt").ConfigureAwait(false);
+        var response = await Api.GetAsync(Api.Base + "Befehle.txt").ConfigureAwait(false);
         // An HTML response is treated as a failed load.
         if (string.IsNullOrWhiteSpace(response) || response.Contains("<html"))
         {
@@ -463,7 +463,7 @@ internal sealed class OnlineFeature : IDisposable
     /// <summary>/changelog — cut to at most 4000 characters.</summary>
     private async Task ChangelogAsync(CommandContext c)
     {
-        var response = await Api.GetAsync("https://api.binder.example/changelog.php?n=3").ConfigureAwait(false);
+        var response = await Api.GetAsync(Api.Base + "changelog.php?n=3").ConfigureAwait(false);
         if (string.IsNullOrWhiteSpace(response) || response.Contains("<html") || response.Contains("<!DOCTYPE"))
         {
             _ctx.Chat.Info("Der Changelog konnte nicht geladen werden. Versuche es später erneut!");

@@ -1,0 +1,15 @@
+# Windows API stand-in (stubs/winapi): libkernel32.so, libuser32.so, libwinmm.so in bin/.
+# Included from stubs/Makefile (paths relative to stubs/).
+WINAPI_CFLAGS := -std=gnu11 -O2 -Wall -Wextra -fPIC -fvisibility=hidden -pthread
+WINAPI_LIBS := bin/libkernel32.so bin/libuser32.so bin/libwinmm.so
+
+all: $(WINAPI_LIBS)
+
+bin/libkernel32.so: winapi/kernel32.c winapi/ini.c winapi/common.c winapi/winapi.h | bin
+	$(CC) $(WINAPI_CFLAGS) -shared -o $@ winapi/kernel32.c winapi/ini.c winapi/common.c -ldl
+
+bin/libuser32.so: winapi/user32.c winapi/layout_de.c winapi/common.c winapi/winapi.h winapi/layout_de.h | bin
+	$(CC) $(WINAPI_CFLAGS) -shared -o $@ winapi/user32.c winapi/layout_de.c winapi/common.c -lX11
+
+bin/libwinmm.so: winapi/winmm.c winapi/common.c winapi/winapi.h | bin
+	$(CC) $(WINAPI_CFLAGS) -shared -o $@ winapi/winmm.c winapi/common.c
