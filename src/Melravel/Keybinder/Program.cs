@@ -68,7 +68,10 @@ namespace Melravel.Keybinder
                 Log.Written += form.AddLog;
                 _app = new BinderApp(form, settings, ini);
                 _app.Start();
-                Application.Run(form);
+                // The form stays in the tray, so the message loop runs without a main form and
+                // ends when the form closes ("Beenden") or on Shutdown.
+                form.FormClosed += (_, _) => Application.ExitThread();
+                Application.Run();
                 Log.Written -= form.AddLog;
                 StopApp();
             }
