@@ -294,8 +294,8 @@ static void menu_post_restart(void)
 }
 
 /* Prints the page and player name, stays open until $WINSTUB_DIR/menu-close exists (deleted),
- * returns 0; $WINSTUB_DIR/menu-restart presses its restart button. A call while the window is open
- * only shows the new page. */
+ * returns 0; $WINSTUB_DIR/menu-restart presses its restart button (the window closes 1 s later).
+ * A call while the window is open only shows the new page. */
 static int menu_open_window(const char16_t *page)
 {
     char *p = u16_to_utf8(page ? page : u"");
@@ -310,8 +310,12 @@ static int menu_open_window(const char16_t *page)
     snprintf(path, sizeof path, "%s/menu-close", winstub_dir());
     char restart[4096];
     snprintf(restart, sizeof restart, "%s/menu-restart", winstub_dir());
+    /* A real menu window goes with the binder that its restart replaces; under Mono that process
+     * cannot end while this thread waits here, so the window closes 1 s after the restart button. */
+    int closing = 0;
     while (unlink(path) != 0) {
-        if (unlink(restart) == 0) menu_post_restart();
+        if (unlink(restart) == 0) { menu_post_restart(); closing = 10; }
+        else if (closing && --closing == 0) break;
         struct timespec ts = { 0, 100 * 1000000 };
         nanosleep(&ts, NULL);
     }

@@ -24,6 +24,8 @@ namespace Melravel.Tests
         public readonly string Dir, Home, WinstubDir;
         public readonly int Port;
         public Process Game, Binder, Api;
+        /// <summary>Extra environment of the processes started after it is set (e.g. TZ).</summary>
+        public readonly Dictionary<string, string> Env = new Dictionary<string, string>();
         private readonly Output _game = new Output(), _api = new Output(), _binderOut = new Output();
         private int _logSeen;
 
@@ -78,6 +80,7 @@ namespace Melravel.Tests
             psi.EnvironmentVariables["HOME"] = Home;
             psi.EnvironmentVariables["WINSTUB_DIR"] = WinstubDir;
             psi.EnvironmentVariables["http_proxy"] = "";
+            foreach (var e in Env) psi.EnvironmentVariables[e.Key] = e.Value;
             var p = new Process { StartInfo = psi };
             p.OutputDataReceived += (_, e) => { if (e.Data != null) output.Add(e.Data); };
             p.ErrorDataReceived += (_, e) => { if (e.Data != null) output.Add(e.Data); };
@@ -85,6 +88,15 @@ namespace Melravel.Tests
             p.BeginOutputReadLine();
             p.BeginErrorReadLine();
             return p;
+        }
+
+        /// <summary>Runs the binder with arguments (e.g. --selftest) to its end; gives its exit code.</summary>
+        public int RunToEnd(string arguments, int ms = 60000)
+        {
+            var p = Start("mono", Path.Combine(Dir, "Melravel.exe") + " " + arguments, _binderOut);
+            if (!p.WaitForExit(ms)) { p.Kill(); throw new TimeoutException(arguments + "\n" + BinderOutput); }
+            p.WaitForExit();
+            return p.ExitCode;
         }
 
         /// <summary>One line on the game stand-in's console (see README).</summary>
@@ -126,6 +138,17 @@ namespace Melravel.Tests
         /// <summary>Waits until the binder has greeted in the game's chat (connected).</summary>
         public void WaitConnected() => WaitForGame("aktiv\\. Befehle", 15000);
 
+        /// <summary>
+        /// Waits until the start's sound downloads are done: Mono does not end a binder (restart,
+        /// exit) while a download runs on its thread pool.
+        /// </summary>
+        public void WaitForDownloads()
+        {
+            var last = Path.Combine(Dir, "Files", "Audiodateien", "hitsound.wav");
+            for (int i = 0; i < 200 && !File.Exists(last); i++) Thread.Sleep(100);
+            Thread.Sleep(200);
+        }
+
         public string Ini(string section, string key)
         {
             string current = null;
@@ -165,6 +188,17 @@ namespace Melravel.Tests
             // A binder restarted by itself or a game started by /relog is no child of ours.
             foreach (var name in new[] { "gta_sa" })
                 foreach (var p in Process.GetProcessesByName(name)) { try { p.Kill(); } catch (Exception) { } }
+            // Nor is a binder started by /neustart, an update or the menu: its command line holds Dir.
+            foreach (var proc in Directory.GetDirectories("/proc"))
+            {
+                try
+                {
+                    if (int.TryParse(Path.GetFileName(proc), out int pid) && pid != Process.GetCurrentProcess().Id
+                        && File.ReadAllText(Path.Combine(proc, "cmdline")).Contains(Dir))
+                        Process.GetProcessById(pid).Kill();
+                }
+                catch (Exception) { }
+            }
             try { Directory.Delete(Path.GetDirectoryName(Dir), true); } catch (Exception) { }
         }
 
