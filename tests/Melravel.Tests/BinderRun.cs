@@ -149,10 +149,11 @@ namespace Melravel.Tests
             Thread.Sleep(200);
         }
 
-        public string Ini(string section, string key)
+        public string Ini(string section, string key, string file = "Settings.ini")
         {
             string current = null;
-            foreach (var raw in File.ReadAllLines(Path.Combine(Dir, "Settings.ini"), Ansi))
+            if (!File.Exists(Path.Combine(Dir, file))) return null;
+            foreach (var raw in File.ReadAllLines(Path.Combine(Dir, file), Ansi))
             {
                 var line = raw.Trim();
                 if (line.StartsWith("[")) current = line.Trim('[', ']');
