@@ -17,12 +17,24 @@ export LD_LIBRARY_PATH="$root/stubs/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 export MONO_IOMAP=all MONO_CONFIG="$root/stubs/bin/mono.config"
 results="$root/tests/results"
 mkdir -p "$results"
+rm -f "$results/results.xml"
+# The tests run in the runner's own domain: Mono can hang while it unloads a test domain or
+# ends the process (its timer thread dies of the abort). The results file is written before
+# either, so the run is stopped once that file has stood for 30 s (or after 40 minutes in all),
+# and the file decides.
 set +e
-xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" \
+setsid xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" \
     tests/Melravel.Tests/bin/Debug/net48/Melravel.Tests.dll \
     tests/Keybinder.Tests/bin/Debug/net48/Keybinder.Tests.dll \
-    -noshadow -parallel none -xml "$results/results.xml"
-rc=$?
+    -noshadow -parallel none -appdomains denied -xml "$results/results.xml" &
+pid=$!
+waited=0
+while kill -0 $pid 2>/dev/null && [ $waited -lt 30 ] && [ $SECONDS -lt 2400 ]; do
+    sleep 1
+    [ -s "$results/results.xml" ] && waited=$((waited + 1))
+done
+kill -- -$pid 2>/dev/null
+wait $pid
 set -e
 python3 - "$results/results.xml" > "$results/summary.txt" <<'PY'
 import sys, xml.etree.ElementTree as ET
@@ -32,7 +44,8 @@ except Exception:
     a = []
 passed = sum(int(x.get("passed", 0)) for x in a)
 failed = sum(int(x.get("failed", 0)) + int(x.get("errors", 0)) for x in a)
-print(f"{passed} passed, {failed} failed")
+# Both test assemblies must have run.
+print(f"{passed} passed, {failed + 2 - min(len(a), 2)} failed")
 PY
 cat "$results/summary.txt"
-exit $rc
+grep -q " 0 failed$" "$results/summary.txt"

@@ -42,7 +42,7 @@ Public Class ChangelogTests
     End Sub
 
     Private Sub StartServer(port As Integer)
-        Dim script As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/api/server.py")
+        Dim script As String = Path.Combine(Path.GetDirectoryName(GetType(ChangelogTests).Assembly.Location), "../../../../../stubs/api/server.py")
         _server = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("python3", "-u """ & script & """ " & port) With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
         Dim line As String

@@ -18,7 +18,9 @@ namespace Melravel.Tests
     /// </summary>
     internal sealed class BinderRun : IDisposable
     {
-        public static readonly string Root = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."));
+        /// <summary>The folder of the built tests (the runner keeps them in its own domain).</summary>
+        public static readonly string Bin = Path.GetDirectoryName(typeof(BinderRun).Assembly.Location);
+        public static readonly string Root = Path.GetFullPath(Path.Combine(Bin, "../../../../.."));
         public static readonly Encoding Ansi = Encoding.GetEncoding(1252);
 
         public readonly string Dir, Home, WinstubDir;
@@ -42,7 +44,7 @@ namespace Melravel.Tests
             Directory.CreateDirectory(Home);
             Directory.CreateDirectory(WinstubDir);
             foreach (var f in new[] { "Melravel.exe", "Melravel.pdb" })
-                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, f), Path.Combine(Dir, f));
+                File.Copy(Path.Combine(Bin, f), Path.Combine(Dir, f));
             Port = FreePort();
             File.WriteAllText(Path.Combine(Dir, "Settings.ini"),
                 "[Update]\r\nUrl=http://127.0.0.1:" + Port + "/\r\nSoundUrl=http://127.0.0.1:" + Port + "/sounds/\r\n"

@@ -16,7 +16,7 @@ namespace Melravel.Tests
                 File.WriteAllText(Path.Combine(updates, "version.txt"), "99.1\n");
                 // The built binder with a few bytes appended, so its file tells it apart.
                 var offered = Path.Combine(updates, "Melravel.exe");
-                File.Copy(Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "Melravel.exe"), offered);
+                File.Copy(Path.Combine(BinderRun.Bin, "Melravel.exe"), offered);
                 File.AppendAllText(offered, "update 99.1");
                 using (var run = new BinderRun(updates: updates))
                 {
