@@ -120,9 +120,9 @@ class Handler(BaseHTTPRequestHandler):
     def send_json(self, value):
         self.send(200, json.dumps(value, ensure_ascii=False), "application/json; charset=utf-8")
 
-    def do_GET(self):
+    def do_GET(self, form=""):
         self._logged = None
-        self._form = ""
+        self._form = form
         try:
             self.route()
         except Exception as ex:     # keep serving; show the failure in the log
@@ -133,14 +133,7 @@ class Handler(BaseHTTPRequestHandler):
 
     def do_POST(self):
         length = int(self.headers.get("Content-Length") or 0)
-        body = self.rfile.read(length).decode("utf-8", "replace") if length else ""
-        self._logged = None
-        self._form = body
-        try:
-            self.route()
-        except Exception as ex:
-            self.send(500, "Fehler: %s\n" % ex)
-        self.log_line()
+        self.do_GET(self.rfile.read(length).decode("utf-8", "replace") if length else "")
 
     def do_CONNECT(self):
         # https through the proxy is not offered.

@@ -27,6 +27,7 @@
 #include <time.h>
 #include <unistd.h>
 
+#include "../winapi/charset.h"
 #include "../winapi/layout_de.h"
 
 #ifndef MAP_FIXED_NOREPLACE
@@ -220,32 +221,6 @@ static void queue_work(struct work *w)
 }
 
 /* ---------------------------------------------------------------- text helpers */
-static const unsigned short cp1252_high[32] = {
-    0x20AC, 0x81, 0x201A, 0x0192, 0x201E, 0x2026, 0x2020, 0x2021, 0x02C6, 0x2030, 0x0160, 0x2039,
-    0x0152, 0x8D, 0x017D, 0x8F, 0x90, 0x2018, 0x2019, 0x201C, 0x201D, 0x2022, 0x2013, 0x2014,
-    0x02DC, 0x2122, 0x0161, 0x203A, 0x0153, 0x9D, 0x017E, 0x0178 };
-
-static unsigned char to_1252(uint32_t c)
-{
-    if (c < 0x80 || (c >= 0xA0 && c <= 0xFF)) return (unsigned char)c;
-    for (int i = 0; i < 32; i++) if (cp1252_high[i] == c) return (unsigned char)(0x80 + i);
-    return '?';
-}
-
-static uint32_t from_1252(unsigned char b)
-{
-    return b >= 0x80 && b < 0xA0 ? cp1252_high[b - 0x80] : b;
-}
-
-static char *put_utf8(char *p, uint32_t c)
-{
-    if (c < 0x80) *p++ = (char)c;
-    else if (c < 0x800) { *p++ = (char)(0xC0 | c >> 6); *p++ = (char)(0x80 | (c & 0x3F)); }
-    else if (c < 0x10000) { *p++ = (char)(0xE0 | c >> 12); *p++ = (char)(0x80 | (c >> 6 & 0x3F)); *p++ = (char)(0x80 | (c & 0x3F)); }
-    else { *p++ = (char)(0xF0 | c >> 18); *p++ = (char)(0x80 | (c >> 12 & 0x3F)); *p++ = (char)(0x80 | (c >> 6 & 0x3F)); *p++ = (char)(0x80 | (c & 0x3F)); }
-    return p;
-}
-
 /* Next code point of a UTF-8 string (invalid bytes count as Windows-1252). */
 static uint32_t next_utf8(const char **sp)
 {

@@ -1,6 +1,7 @@
 /* Stand-in for the Windows API under Mono on Linux: helpers shared by libkernel32, libuser32 and
  * libwinmm (UTF-16 strings, requests to the GTA:SA:MP stand-in on $WINSTUB_DIR/game.sock). */
 #include "winapi.h"
+#include "charset.h"
 
 #include <errno.h>
 #include <stdio.h>
@@ -26,10 +27,7 @@ char *u16_to_utf8(const char16_t *s)
         uint32_t c = s[i];
         if (c >= 0xD800 && c < 0xDC00 && i + 1 < n && s[i + 1] >= 0xDC00 && s[i + 1] < 0xE000)
             c = 0x10000 + ((c - 0xD800) << 10) + (s[++i] - 0xDC00);
-        if (c < 0x80) *p++ = c;
-        else if (c < 0x800) { *p++ = 0xC0 | c >> 6; *p++ = 0x80 | (c & 0x3F); }
-        else if (c < 0x10000) { *p++ = 0xE0 | c >> 12; *p++ = 0x80 | (c >> 6 & 0x3F); *p++ = 0x80 | (c & 0x3F); }
-        else { *p++ = 0xF0 | c >> 18; *p++ = 0x80 | (c >> 12 & 0x3F); *p++ = 0x80 | (c >> 6 & 0x3F); *p++ = 0x80 | (c & 0x3F); }
+        p = put_utf8(p, c);
     }
     *p = 0;
     return out;

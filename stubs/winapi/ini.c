@@ -2,6 +2,7 @@
  * GetPrivateProfileStringW / WritePrivateProfileStringW working on the file like Windows, in the
  * ANSI code page of German Windows (Windows-1252). */
 #include "winapi.h"
+#include "charset.h"
 
 #include <errno.h>
 #include <pthread.h>
@@ -13,30 +14,12 @@ static pthread_mutex_t ini_lock = PTHREAD_MUTEX_INITIALIZER;
 
 /* ---- Windows-1252 ---------------------------------------------------------------------------- */
 
-static const uint16_t cp1252_80[32] = {
-    0x20AC, 0x0081, 0x201A, 0x0192, 0x201E, 0x2026, 0x2020, 0x2021, 0x02C6, 0x2030, 0x0160, 0x2039,
-    0x0152, 0x008D, 0x017D, 0x008F, 0x0090, 0x2018, 0x2019, 0x201C, 0x201D, 0x2022, 0x2013, 0x2014,
-    0x02DC, 0x2122, 0x0161, 0x203A, 0x0153, 0x009D, 0x017E, 0x0178,
-};
-
-static uint16_t from_1252(unsigned char c)
-{
-    return c >= 0x80 && c < 0xA0 ? cp1252_80[c - 0x80] : c;
-}
-
-static char to_1252(uint16_t c)
-{
-    if (c < 0x80 || (c >= 0xA0 && c <= 0xFF)) return (char)c;
-    for (int i = 0; i < 32; i++) if (cp1252_80[i] == c) return (char)(0x80 + i);
-    return '?';
-}
-
 static char *u16_to_1252(const char16_t *s)
 {
     if (!s) return NULL;
     size_t n = u16len(s);
     char *out = malloc(n + 1);
-    for (size_t i = 0; i < n; i++) out[i] = to_1252(s[i]);
+    for (size_t i = 0; i < n; i++) out[i] = (char)to_1252(s[i]);
     out[n] = 0;
     return out;
 }
