@@ -118,6 +118,8 @@ namespace Melravel.Tests
         public string WaitForApi(string pattern, int ms = 10000) => _api.WaitFor(pattern, ms);
         public string ApiText => _api.All;
         public string BinderOutput => _binderOut.All;
+        /// <summary>Next line of the binder's output (and of a game it started) that matches.</summary>
+        public string WaitForBinder(string pattern, int ms = 10000) => _binderOut.WaitFor(pattern, ms);
 
         public string LogPath => Path.Combine(Dir, "keybinder.log");
         public string LogText => File.Exists(LogPath) ? File.ReadAllText(LogPath) : "";

@@ -1,3 +1,5 @@
+using System.IO;
+using System.Text.RegularExpressions;
 using Xunit;
 
 namespace Melravel.Tests
@@ -21,6 +23,31 @@ namespace Melravel.Tests
                 run.Say("/sc");
                 run.WaitForGame("\\[Chat-Eingabe\\] »/spawnchange «");
                 Assert.DoesNotContain("-> Server: /sc", run.GameText);
+            }
+        }
+
+        [Fact]
+        public void Relog_type_2_quits_the_game_and_the_binder_connects_to_the_restarted_one()
+        {
+            using (var run = new BinderRun())
+            {
+                // HKCU\Software\SAMP\gta_sa_exe, kept by Mono under HOME, at the stand-in's folder.
+                var key = Path.Combine(run.Home, ".mono/registry/CurrentUser/software/samp");
+                Directory.CreateDirectory(key);
+                File.WriteAllText(Path.Combine(key, "values.xml"), "<values><value name=\"gta_sa_exe\" type=\"string\">"
+                    + Path.Combine(BinderRun.Root, "stubs/bin/gta_sa.exe") + "</value></values>");
+                run.WaitConnected();
+                run.WaitForLog("Mit GTA verbunden");
+                run.Say("/relog");
+                run.WaitForGame("\\[Chat-Eingabe\\] »Relognummer: «");
+                run.Console("type 2");
+                run.Console("key Enter");
+                run.WaitForGame("gta_sa beendet");
+                run.WaitForLog("GTA wurde beendet");
+                // samp.exe starts the new game; its console is the binder's.
+                var pid = Regex.Match(run.WaitForBinder("gta_sa bereit \\(PID \\d+", 20000), "\\d+").Value;
+                run.WaitForLog("Mit GTA verbunden \\(PID " + pid + ",");
+                run.WaitForBinder("aktiv\\. Befehle", 15000);
             }
         }
 
