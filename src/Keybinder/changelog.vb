@@ -28,14 +28,16 @@ Public Class changelog
         Try
             ' The target folder may not exist yet.
             System.IO.Directory.CreateDirectory(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\SelroFen\Keybinder")
-            Dim webClient As New System.Net.WebClient
+            Using webClient As New System.Net.WebClient
 
-            ' DownloadFile deletes the target when the download fails, and with it the saved copy;
-            ' the file is written only once the whole changelog has arrived.
-            System.IO.File.WriteAllBytes(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\SelroFen\Keybinder\changelog.txt",
-                                         webClient.DownloadData(New System.Uri("http://downloads.example/dl/Programme/changelog.txt")))
+                ' DownloadFile deletes the target when the download fails, and with it the saved copy;
+                ' the file is written only once the whole changelog has arrived.
+                System.IO.File.WriteAllBytes(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\SelroFen\Keybinder\changelog.txt",
+                                             webClient.DownloadData(New System.Uri("http://downloads.example/dl/Programme/changelog.txt")))
+            End Using
         Catch ex As Exception
-            RichTextBox1.Text = "Changelog konnte nicht geladen werden."
+            ' DoWork runs on a worker thread, so the text box is set on the form's own thread.
+            Me.Invoke(Sub() RichTextBox1.Text = "Changelog konnte nicht geladen werden.")
         End Try
 
     End Sub

@@ -5,10 +5,13 @@ Public Class ChangelogTests
     Private ReadOnly _appData As String = Path.Combine(Path.GetTempPath(), "keybinder-test-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _oldAppData As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
     Private ReadOnly _oldProxy As Net.IWebProxy = Net.WebRequest.DefaultWebProxy
+    Private ReadOnly _oldCrossThreadCheck As Boolean = Control.CheckForIllegalCrossThreadCalls
     Private _server As Diagnostics.Process
 
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _appData)
+        ' A control touched from the download's worker thread throws.
+        Control.CheckForIllegalCrossThreadCalls = True
     End Sub
 
     ' Form1's "Changelog" button: the window downloads the changelog (its fixed URL through the API
@@ -31,8 +34,11 @@ Public Class ChangelogTests
             f.Show()
             f.Button2.PerformClick()
             Dim c As changelog = CType(Application.OpenForms("changelog"), changelog)
+            Dim workerError As Exception = Nothing
+            AddHandler c.BackgroundWorker1.RunWorkerCompleted, Sub(sender, e) workerError = e.Error
             Try
                 Ui.WaitFor(Function() Not c.Timer1.Enabled, 10000)
+                Assert.Null(workerError)
                 Assert.StartsWith(shown, c.RichTextBox1.Text)
                 Assert.Equal(If(server OrElse copy IsNot Nothing, c.RichTextBox1.Text, Nothing), If(File.Exists(saved), File.ReadAllText(saved), Nothing))
             Finally
@@ -61,6 +67,7 @@ Public Class ChangelogTests
     Public Sub Dispose() Implements IDisposable.Dispose
         If _server IsNot Nothing Then _server.Kill() : _server.WaitForExit()
         Net.WebRequest.DefaultWebProxy = _oldProxy
+        Control.CheckForIllegalCrossThreadCalls = _oldCrossThreadCheck
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _oldAppData)
         If Directory.Exists(_appData) Then Directory.Delete(_appData, True)
     End Sub
