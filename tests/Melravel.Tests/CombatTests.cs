@@ -21,9 +21,10 @@ namespace Melravel.Tests
                 // Standing still: only the damage log.
                 run.Console("health 70");
                 run.WaitForGame(P("Du hast ~30 HP ~verloren ~\\(Waffe: Desert Eagle\\)~ HP über: ~70"));
+                // Moving later, with health unchanged, takes the drugs.
                 run.Console("hold w");
-                run.Console("health 60");
                 run.WaitForGame("-> Server: /usedrugs$");
+                run.Console("health 60");
                 run.WaitForGame(P("HP über: ~60"));
                 // No second dose until the server allows it again.
                 run.Console("health 50");

@@ -10,14 +10,16 @@ namespace Melravel.Tests
             using (var run = new BinderRun())
             {
                 run.WaitConnected();
+                // The player already carries a fish in slot 1.
+                run.Console("on /fishes => chat ** (1) Fisch: Hai (30 LBS)");
                 run.Console("on /fish => chat Du hast ein/e Thunfisch mit 25 LBS gefangen.");
                 run.Console("on /fish => chat Du hast ein/e Forelle mit 12 LBS gefangen.");
                 run.Console("on /fish => chat Du kannst erst in 5 Minuten wieder angeln.");
                 run.Say("/afish");
                 run.WaitForGame("Das automatische Fischsystem wurde .*angeschaltet");
                 run.WaitForGame("Ein/e Thunfisch bringt dir .*7.*HP oder .*200.*\\$ im Supermarkt");
-                // Fish under 20 LBS go back into the water at once.
-                run.WaitForGame("-> Server: /releasefish 2");
+                // Fish under 20 LBS go back into the water at once, from the slot after the carried ones.
+                run.WaitForGame("-> Server: /releasefish 3");
                 run.WaitForGame("-> Server: /fishes");
                 run.Console("chat ** (1) Fisch: Thunfisch (25 LBS)");
                 run.Console("chat ** (2) Fisch: Nichts (30 LBS)");

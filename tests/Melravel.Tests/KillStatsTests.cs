@@ -53,10 +53,12 @@ namespace Melravel.Tests
                 run.WaitForGame(P("Synchronisieren wurde abgeschlossen"));
                 Assert.Contains("[Dialog] (unsichtbar", run.GameText);
                 Assert.DoesNotMatch("\\[Dialog\\] #\\d+ Stil 0 \"Inventar\"", run.GameText);
-                Assert.Equal("20", run.Ini("Gesamt", "Kills", "asyncstats.ini"));
+                Assert.Equal("20", run.Ini("Stats", "Kills"));
                 Assert.Equal("2", run.Ini("Gesamt", "Kokain", "asyncstats.ini"));
                 Assert.Equal("2", run.Ini("Gesamt", "Erste-Hilfe-Pakete", "asyncstats.ini"));
                 Assert.Equal("1", run.Ini("Gesamt", "Kanister", "asyncstats.ini"));
+                run.Say("/kd");
+                run.WaitForGame(P("Kills: ~20~, Tode: ~4~, Differenz: ~16~, K/D: ~5\\.00"));
             }
         }
     }

@@ -1,3 +1,5 @@
+using System.Text.RegularExpressions;
+using System.Threading;
 using Xunit;
 
 namespace Melravel.Tests
@@ -19,9 +21,14 @@ namespace Melravel.Tests
                 run.Say("/kchat");
                 run.WaitForGame("»Nachricht: «");
                 run.Console("type hallo");
+                // Another player writes right after a poll, before the own message goes out.
+                var polls = Regex.Matches(run.ApiText, "get_newmessages").Count;
+                SpinWait.SpinUntil(() => Regex.Matches(run.ApiText, "get_newmessages").Count > polls, 10000);
+                BinderRun.Get(api + "add_message.php?sender=Anna_Lena&message=Bin%20dabei&securekey=" + key);
                 run.Console("key Enter");
                 run.WaitForGame("MELRAVEL-Chat: .*Max_Mustermann: hallo");
                 run.WaitForApi("add_message\\.php.*hallo");
+                run.WaitForGame("MELRAVEL-Chat: .*Anna_Lena: Bin dabei");
                 Assert.Matches("\"sender\": \"Max_Mustermann\", \"message\": \"hallo\"",
                     BinderRun.Get(api + "get_newmessages.php?last_id=0&securekey=" + key + "&username=Anna_Lena"));
 

@@ -274,6 +274,7 @@ namespace Melravel.Keybinder.App
                 if (address == IntPtr.Zero) { Log.Info("Menü-Fenster: MelravelIngame.dll ist zu alt (GTA einmal neu starten, damit die neue DLL eingesetzt wird)"); return; }
                 // The name setter is optional: if missing, the window just opens without a name.
                 var nameAddress = GetProcAddress(module, "_MelravelSetMenuPlayerName@4");
+                if (nameAddress == IntPtr.Zero) nameAddress = GetProcAddress(module, "MelravelSetMenuPlayerName");
                 var name = PlayerName?.Invoke() ?? "";
                 if (nameAddress != IntPtr.Zero && name.Length > 0)
                     ((SetNameFn)Marshal.GetDelegateForFunctionPointer(nameAddress, typeof(SetNameFn)))(name);

@@ -189,7 +189,7 @@ namespace Melravel.Keybinder.Features
             {
                 // The block is skipped when the setting is off, when the line has " sagt: " in it,
                 // or while a block is already running.
-                if (!ctx.Settings.On("Config", "Spamsystem") || m.Value.Contains(" sagt: ") || Interlocked.Exchange(ref _spamBlocked, 1) == 1) return;
+                if (!ctx.Settings.On("Config", "Spamsystem") || m.Result("$_").Contains(" sagt: ") || Interlocked.Exchange(ref _spamBlocked, 1) == 1) return;
                 Task.Run(async () =>
                 {
                     ctx.Chat.Info("Antispamschutz wurde {05FF00}aktiviert{P}.");

@@ -47,9 +47,9 @@ namespace Melravel.Keybinder.Features
                 if (_ctx.Game.Current == null) return;
 
                 int health = _ctx.Player.Health;
-                // A negative value means no reading. Unchanged health skips the whole tick, so the
-                // drug check runs only when health changes.
-                if (health < 0 || health == _lastHealth) return;
+                // A negative value means no reading. Unchanged health gives 0 damage, so the drug
+                // check still runs on every tick.
+                if (health < 0) return;
                 // The first reading counts as 0 damage. Healing gives a negative value and is
                 // never logged.
                 int damage = _lastHealth < 0 ? 0 : _lastHealth - health;

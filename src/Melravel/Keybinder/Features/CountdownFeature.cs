@@ -39,10 +39,11 @@ namespace Melravel.Keybinder.Features
             _ctx.Chat.Info("  Der Countdown wurde gestartet, dieser kann mit {S}<{P} abgebrochen werden.");
             _ctx.Chat.Send("/l Countdown gestartet!");
             await Task.Delay(700).ConfigureAwait(false);
+            if (cts.IsCancellationRequested) return;
             _ctx.Chat.Send($"/l >> {count} <<");
 
-            // Cancelling ends the countdown silently. The 700 ms delay above ignores the token, so
-            // the start value is still posted.
+            // Cancelling ends the countdown silently. A countdown cancelled during the 700 ms
+            // delay above does not post its start value either.
             try
             {
                 // Posts each value down to 2, and 1 is never posted. For example, 5 gives ">> 5

@@ -123,10 +123,12 @@ namespace Melravel.Keybinder.Features
             _ctx.Chat.Info("Das automatische Fischsystem wurde {33AA33}angeschaltet{P}.");
 
             // Slot number that the newest catch is taken to occupy. /releasefish addresses fish by
-            // this number.
+            // this number, so it starts after the fish already carried.
             int count = 0;
             try
             {
+                foreach (var f in await ReadListAsync("/fishes", FishLine).ConfigureAwait(false))
+                    if (f.Groups[2].Value != "Nichts") count++;
                 while (_autoFishing)
                 {
                     // The wait is armed before /fish is sent, so a fast reply cannot slip past.

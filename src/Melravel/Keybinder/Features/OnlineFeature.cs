@@ -49,6 +49,7 @@ internal sealed class OnlineFeature : IDisposable
     private readonly Timer _start;       // waits for a connected, spawned, alive session
 
     private long _lastMessageId;
+    private int _polling;
     private string _secureKey = "";
     private bool _started;
     private bool _enemyReported;
@@ -132,8 +133,8 @@ internal sealed class OnlineFeature : IDisposable
     private async Task LoadLastMessageIdAsync()
     {
         var responseText = await Api.GetAsync(Api.Base + "get_latest_message_id.php").ConfigureAwait(false);
-        // A missing or non-numeric answer resets the cursor to 0.
-        _lastMessageId = long.TryParse((responseText ?? "").Trim(), out var n) ? n : 0;
+        // A missing or non-numeric answer keeps the cursor where it is.
+        if (long.TryParse((responseText ?? "").Trim(), out var n)) _lastMessageId = n;
     }
 
     private Task ReportActiveAsync() => _ctx.Game.Current == null
@@ -142,22 +143,28 @@ internal sealed class OnlineFeature : IDisposable
 
     private async Task CheckMessagesAsync()
     {
-        if (!KChatOn || _ctx.Game.Current == null)
+        // A poll that comes while the previous one is still running is skipped, so no message is
+        // fetched twice.
+        if (!KChatOn || _ctx.Game.Current == null || Interlocked.Exchange(ref _polling, 1) == 1)
         {
             return;
         }
-        var response = await Api.GetAsync(Api.Base + $"get_newmessages.php?last_id={_lastMessageId}&securekey={Api.Encode(_secureKey)}&username={Api.Encode(_ctx.Samp.PlayerName)}").ConfigureAwait(false);
-        var messages = Objects(response);
-        foreach (var msg in messages)
+        try
         {
-            _ctx.Chat.Raw($"{{{_ctx.Settings.NameColor}}}{_ctx.Settings.ChatName}-Chat: {{P}}{Str(msg, "sender")}: {Str(msg, "message")}");
-            // The cursor follows the last numeric id in response order. Entries without a numeric
-            // id are still shown but do not move it.
-            if (long.TryParse(Str(msg, "id"), out var id))
+            var response = await Api.GetAsync(Api.Base + $"get_newmessages.php?last_id={_lastMessageId}&securekey={Api.Encode(_secureKey)}&username={Api.Encode(_ctx.Samp.PlayerName)}").ConfigureAwait(false);
+            var messages = Objects(response);
+            foreach (var msg in messages)
             {
-                _lastMessageId = id;
+                _ctx.Chat.Raw($"{{{_ctx.Settings.NameColor}}}{_ctx.Settings.ChatName}-Chat: {{P}}{Str(msg, "sender")}: {Str(msg, "message")}");
+                // The cursor follows the last numeric id in response order. Entries without a numeric
+                // id are still shown but do not move it.
+                if (long.TryParse(Str(msg, "id"), out var id))
+                {
+                    _lastMessageId = id;
+                }
             }
         }
+        finally { Interlocked.Exchange(ref _polling, 0); }
     }
 
     /// <summary>Maps a player's skin to its faction.</summary>
@@ -382,7 +389,7 @@ internal sealed class OnlineFeature : IDisposable
             if (_json.DeserializeObject(response) is IEnumerable users and not string)
                 foreach (var user in users) { count++; _ctx.Chat.Info(Convert.ToString(user)!); }
         }
-        catch (ArgumentException) { }
+        catch (ArgumentException) { _ctx.Chat.Info("Fehler: Ungültige Antwort vom Server erhalten."); return; }
         _ctx.Chat.Info(count > 0 ? $"Gesamtanzahl aktiver Mitglieder: {{S}}{count}" : "Keine aktiven Benutzer gefunden.");
     }
 
@@ -427,9 +434,9 @@ internal sealed class OnlineFeature : IDisposable
         // The own line is echoed locally before it is posted.
         _ctx.Chat.Raw($"{prefix} {{P}}{sender}: {text}");
         await Api.GetAsync(Api.Base + $"add_message.php?sender={Api.Encode(sender)}&message={Api.Encode(text)}&securekey={Api.Encode(_secureKey)}").ConfigureAwait(false);
-        // The cursor is moved to the newest id the service reports, so messages up to that point
-        // are not pulled again.
-        await LoadLastMessageIdAsync().ConfigureAwait(false);
+        // Messages of others posted since the last poll are pulled now. The service leaves out the
+        // own ones, which were echoed above.
+        await CheckMessagesAsync().ConfigureAwait(false);
     }
 
     /// <summary>/gk [code]</summary>

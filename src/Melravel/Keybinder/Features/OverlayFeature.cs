@@ -66,12 +66,17 @@ namespace Melravel.Keybinder.Features
 
         private Task PositionAsync(CommandContext c)
         {
-            // Fewer than two values or a non-numeric one is refused. Values after the second are
-            // ignored.
+            // Fewer than two values, a non-numeric one or one outside 0-800 / 0-600 is refused.
+            // Values after the second are ignored.
             if (c.ArgList.Length < 2 || !int.TryParse(c.ArgList[0], out int x) ||
                 !int.TryParse(c.ArgList[1], out int y))
             {
                 _ctx.Chat.Info("Ungültiger Parameter: {S}/overlaypos X Y{P} - du kannst nur Zahlen verwenden.");
+                return Task.CompletedTask;
+            }
+            if (x < 0 || x > 800 || y < 0 || y > 600)
+            {
+                _ctx.Chat.Info("Ungültiger Parameter: {S}X{P} muss zwischen 0 und 800, {S}Y{P} zwischen 0 und 600 liegen.");
                 return Task.CompletedTask;
             }
             _ctx.Ini.Write("Overlay", "OverlayX", x.ToString());
@@ -212,10 +217,13 @@ namespace Melravel.Keybinder.Features
         public void Dispose()
         {
             _timer.Dispose();
+            // Cleared under the publish lock, and _visible with it, so a publish still running
+            // from the timer cannot show the panel again.
+            _visible = false;
             try
             {
                 // Clearing the visible flag hides the panel once this tool stops.
-                _view.Write(8, 0);
+                lock (_publishLock) _view.Write(8, 0);
             }
             catch (ObjectDisposedException)
             {

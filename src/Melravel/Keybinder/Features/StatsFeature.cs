@@ -233,8 +233,8 @@ namespace Melravel.Keybinder.Features
                 long fuel = Value(inv, @"Benzin Kanister\s+(\d+)", 0);
 
                 var inventory = _ctx.Inventory;
-                inventory.Set("Kills", kills);
-                inventory.Set("Tode", deaths);
+                if (kills >= 0) _ctx.Stats.Write("Stats", "Kills", kills);
+                if (deaths >= 0) _ctx.Stats.Write("Stats", "Deaths", deaths);
                 inventory.Set("Drogen", drugs);
                 inventory.Set("Kokain", coke);
                 inventory.Set("Erste-Hilfe-Pakete", kit);

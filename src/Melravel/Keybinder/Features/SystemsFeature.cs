@@ -188,7 +188,7 @@ namespace Melravel.Keybinder.Features
 
             // gas station / customs
             bool fuel = s.On("Config", "TanstelleZoll") && p.InVehicle && p.IsDriver && !_ctx.Samp.IsChatOpen
-                        && !(Environment.TickCount - _fuelFreeAt < 0);
+                        && BinderState.SecondsLeft(_fuelFreeAt) == 0;
             if (Near("tanken", Locations.GasStations, 10f, fuel) >= 0)
             {
                 _ctx.Chat.Info("Denke daran, dir einen Kanister zu kaufen | {S}/kanister");
