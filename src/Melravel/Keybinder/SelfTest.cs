@@ -196,7 +196,7 @@ namespace Melravel.Keybinder
                     // Health from 0 to 200 counts as plausible.
                     Check("Leben plausibel", state.Health >= 0 && state.Health <= 200, state.Health.ToString());
                     // Player IDs must lie in 0..1003.
-                    Check("Spieler-ID plausibel", state.PlayerId >= 0 && state.PlayerId < 1004, state.PlayerId.ToString());
+                    Check("Spieler-ID plausibel", state.PlayerId >= 0 && state.PlayerId < SampOffsets.MaxPlayers, state.PlayerId.ToString());
 
                     var players = new PlayerList(conn);
                     var all = players.All;

@@ -181,7 +181,7 @@ namespace Melravel.Keybinder.Features
             for (int i = 0; i < 300 && _ctx.Samp.IsDialogOpen; i++)
             {
                 if (_ctx.Player.IsForeground && i % 5 == 0)
-                    KeySender.Press(27);
+                    KeySender.Press(KeySender.K_Escape);
                 await Task.Delay(100).ConfigureAwait(false);
             }
         }
@@ -300,7 +300,7 @@ namespace Melravel.Keybinder.Features
             KeySender.Press(119); // ScreenShotKey F8
             await Task.Delay(250).ConfigureAwait(false);
             // ESC closes the /stats dialog after the screenshot.
-            KeySender.Press(27);
+            KeySender.Press(KeySender.K_Escape);
         }
 
         private Task PaintballStatsAsync(CommandContext c)

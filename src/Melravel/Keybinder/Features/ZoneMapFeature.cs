@@ -53,9 +53,9 @@ namespace Melravel.Keybinder.Features
         {
             _ctx = ctx;
             _reader = new GangZoneReader(ctx.Game);
-            // The literal 16 must stay equal to HeaderSize. Capacity is 16 + 256 * 136 = 34832
-            // bytes. If the map already exists, it is opened as it is.
-            _file = MemoryMappedFile.CreateOrOpen(MapName, 16 + MaxEntries * EntrySize);
+            // Capacity is 16 + 256 * 136 = 34832 bytes. If the map already exists, it is opened as
+            // it is.
+            _file = MemoryMappedFile.CreateOrOpen(MapName, HeaderSize + MaxEntries * EntrySize);
             _view = _file.CreateViewAccessor();
             // Starts hidden with zero entries, so the map shows no entries until the first
             // Publish.

@@ -64,28 +64,28 @@ namespace Melravel.Keybinder.Samp
 
         private uint Ped(Game.GameSession s)
         {
-            return s.Memory.ReadUInt32(0xB6F5F0u);
+            return s.Memory.ReadUInt32(GtaAddresses.PedPtr);
         }
 
         private uint Vehicle(Game.GameSession s)
         {
-            return s.Memory.ReadUInt32(0xBA18FCu);
+            return s.Memory.ReadUInt32(GtaAddresses.VehiclePtr);
         }
 
         public int Health
         {
             // Returns -1 when there is no ped, which keeps it apart from a real health of 0.
-            get { return Read(s => { uint p = Ped(s); return p != 0 ? (int)Math.Round(s.Memory.ReadFloat(p + 0x540u)) : -1; }, -1); }
+            get { return Read(s => { uint p = Ped(s); return p != 0 ? (int)Math.Round(s.Memory.ReadFloat(p + GtaAddresses.PedHealth)) : -1; }, -1); }
         }
 
         public int Armor
         {
-            get { return Read(s => { uint p = Ped(s); return p != 0 ? (int)Math.Round(s.Memory.ReadFloat(p + 0x548u)) : -1; }, -1); }
+            get { return Read(s => { uint p = Ped(s); return p != 0 ? (int)Math.Round(s.Memory.ReadFloat(p + GtaAddresses.PedArmor)) : -1; }, -1); }
         }
 
         public int Interior
         {
-            get { return Read(s => s.Memory.ReadInt32(0xA4ACE8u), -1); }
+            get { return Read(s => s.Memory.ReadInt32(GtaAddresses.Interior), -1); }
         }
 
         public bool InMenu
@@ -113,7 +113,7 @@ namespace Melravel.Keybinder.Samp
         {
             // Reads all 12 bytes in one call so x, y and z come from the same moment. Returns null
             // when unreadable.
-            get { return Read(s => { byte[] b = s.Memory.Read(0xB6F2E4u, 12); return new[] { ToSingle(b, 0), ToSingle(b, 4), ToSingle(b, 8) }; }, null); }
+            get { return Read(s => { byte[] b = s.Memory.Read(GtaAddresses.PositionX, 12); return new[] { ToSingle(b, 0), ToSingle(b, 4), ToSingle(b, 8) }; }, null); }
         }
 
         /// <summary>
@@ -174,13 +174,13 @@ namespace Melravel.Keybinder.Samp
         {
             // The player is the driver only if the vehicle's pointer at 0x460 equals the player's
             // own ped pointer.
-            get { return Read(s => { uint v = Vehicle(s); return v != 0 && s.Memory.ReadUInt32(v + 0x460u) == Ped(s); }, false); }
+            get { return Read(s => { uint v = Vehicle(s); return v != 0 && s.Memory.ReadUInt32(v + GtaAddresses.VehicleDriver) == Ped(s); }, false); }
         }
 
         public int VehicleModel
         {
             // Read as a signed 16-bit value.
-            get { return Read(s => { uint v = Vehicle(s); return v != 0 ? ToInt16(s.Memory.Read(v + 0x22u, 2), 0) : 0; }, 0); }
+            get { return Read(s => { uint v = Vehicle(s); return v != 0 ? ToInt16(s.Memory.Read(v + GtaAddresses.VehicleModel, 2), 0) : 0; }, 0); }
         }
 
         public int VehicleType
@@ -191,17 +191,17 @@ namespace Melravel.Keybinder.Samp
         public int VehicleHealth
         {
             // Returns 0 with no vehicle, the same as a vehicle whose health reads 0.
-            get { return Read(s => { uint v = Vehicle(s); return v != 0 ? (int)Math.Round(s.Memory.ReadFloat(v + 0x4C0u)) : 0; }, 0); }
+            get { return Read(s => { uint v = Vehicle(s); return v != 0 ? (int)Math.Round(s.Memory.ReadFloat(v + GtaAddresses.VehicleHealth)) : 0; }, 0); }
         }
 
         public bool VehicleLightOn
         {
-            get { return Read(s => { uint v = Vehicle(s); return v != 0 && s.Memory.ReadInt32(v + 0x584u) > 0; }, false); }
+            get { return Read(s => { uint v = Vehicle(s); return v != 0 && s.Memory.ReadInt32(v + GtaAddresses.VehicleLight) > 0; }, false); }
         }
 
         public bool VehicleLocked
         {
-            get { return Read(s => { uint v = Vehicle(s); return v != 0 && s.Memory.ReadInt32(v + 0x4F8u) == 2; }, false); }
+            get { return Read(s => { uint v = Vehicle(s); return v != 0 && s.Memory.ReadInt32(v + GtaAddresses.VehicleLocked) == 2; }, false); }
         }
 
         public bool VehicleEngineOn
@@ -215,7 +215,7 @@ namespace Melravel.Keybinder.Samp
                     {
                         return false;
                     }
-                    byte flags = s.Memory.ReadByte(v + 0x428u);
+                    byte flags = s.Memory.ReadByte(v + GtaAddresses.VehicleEngine);
                     // Only these four exact byte values count as engine on. Any other value reads
                     // as off.
                     return flags == 0x18 || flags == 0x38 || flags == 0x58 || flags == 0x78;
@@ -234,7 +234,7 @@ namespace Melravel.Keybinder.Samp
                     {
                         return 0;
                     }
-                    byte[] b = s.Memory.Read(v + 0x44u, 12);
+                    byte[] b = s.Memory.Read(v + GtaAddresses.VehicleSpeed, 12);
                     float x = ToSingle(b, 0), y = ToSingle(b, 4), z = ToSingle(b, 8);
                     // Scales the length of the velocity vector by 143. For (0.3, 0.4, 0) the
                     // length is 0.5, giving 71.5, which Math.Round takes to 72.
@@ -254,7 +254,7 @@ namespace Melravel.Keybinder.Samp
                     {
                         return "Unbekannt";
                     }
-                    int w = s.Memory.ReadInt32(p + 0x760u);
+                    int w = s.Memory.ReadInt32(p + GtaAddresses.PedLastDamageWeapon);
                     // Uses the same bounds and empty-slot rule as WeaponName.
                     return w >= 0 && w < WeaponNames.Length && WeaponNames[w].Length > 0 ? WeaponNames[w] : "Unbekannt";
                 }, "Unbekannt");
