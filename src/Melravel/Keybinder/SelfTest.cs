@@ -224,7 +224,7 @@ namespace Melravel.Keybinder
                     // At most 25 zones are listed; each is named after the centre of its
                     // rectangle, at height 20.
                     if (readZones != null)
-                        for (int i = 0; i < System.Math.Min(readZones.Count, 25); i++)
+                        for (int i = 0; i < Math.Min(readZones.Count, 25); i++)
                         {
                             var z = readZones[i];
                             lines.Add("INFO     #" + z.Id + " " + GameState.ZoneAt((z.X1 + z.X2) / 2, (z.Y1 + z.Y2) / 2, 20)
@@ -240,7 +240,7 @@ namespace Melravel.Keybinder
                     {
                         int dead = 0, mine = 0, assigned = 0;
                         uint local = pool.LocalPed;
-                        var states = new System.Collections.Generic.Dictionary<int, int>();
+                        var states = new Dictionary<int, int>();
                         foreach (var p in peds)
                         {
                             if (p.Dead) dead++;

@@ -19,7 +19,7 @@ namespace Melravel.Keybinder.App
         {
             // Adds TLS 1.2 to the enabled protocols and keeps the others. Runs once, before the
             // first use of Api.
-            System.Net.ServicePointManager.SecurityProtocol |= SecurityProtocolType.Tls12;
+            ServicePointManager.SecurityProtocol |= SecurityProtocolType.Tls12;
         }
 
         /// <summary>URL-encodes a value.</summary>

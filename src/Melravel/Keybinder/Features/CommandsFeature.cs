@@ -233,17 +233,17 @@ namespace Melravel.Keybinder.Features
 
         private Task MusicAsync(CommandContext c)
         {
-            string dir = System.IO.Path.Combine(_ctx.Directory, "Files", "Audiodateien");
+            string dir = Path.Combine(_ctx.Directory, "Files", "Audiodateien");
             string[] files =
             {
-                System.IO.Path.Combine(dir, "enemy.wav"),
-                System.IO.Path.Combine(dir, "she.wav"),
-                System.IO.Path.Combine(dir, "full.wav"),
-                _ctx.Settings.Get("General", "SelectedFilePath", System.IO.Path.Combine(dir, "she.wav")).Trim()
+                Path.Combine(dir, "enemy.wav"),
+                Path.Combine(dir, "she.wav"),
+                Path.Combine(dir, "full.wav"),
+                _ctx.Settings.Get("General", "SelectedFilePath", Path.Combine(dir, "she.wav")).Trim()
             };
             // Four entries: three fixed files and the configured one, which defaults to she.wav,
             // so unset she.wav has 2 in 4 odds.
-            App.Audio.Play(files[Rng.Next(files.Length)]);
+            Audio.Play(files[Rng.Next(files.Length)]);
             return Task.CompletedTask;
         }
 

@@ -64,7 +64,7 @@ namespace Melravel.Keybinder.Features
             @"^Du hast \S+ .+ \(\d+ LBS\) für ([\d.]+)\$ verkauft\.", RegexOptions.Compiled);
 
         private readonly BinderContext _ctx;
-        private readonly System.Threading.Timer _cooldownTimer;
+        private readonly Timer _cooldownTimer;
         private bool _warned120, _warned60;
         private long _sessionSellMoney;
         private volatile bool _autoFishing;
@@ -73,7 +73,7 @@ namespace Melravel.Keybinder.Features
         {
             _ctx = ctx;
             // Created stopped. OnChatLine starts it when a cooldown message arrives.
-            _cooldownTimer = new System.Threading.Timer(_ => CooldownTick(), null, Timeout.Infinite, Timeout.Infinite);
+            _cooldownTimer = new Timer(_ => CooldownTick(), null, Timeout.Infinite, Timeout.Infinite);
 
             ctx.Commands.Register("Alle Fische im 24/7 verkaufen", SellFishAsync,
                                   "/fsell", "/asell", "/verkaufen");

@@ -97,7 +97,7 @@ namespace Melravel.Keybinder.Features
             }
             catch (Exception ex)
             {
-                App.Log.Error("Killzaehler", ex);
+                Log.Error("Killzaehler", ex);
             }
             finally
             {
@@ -241,7 +241,7 @@ namespace Melravel.Keybinder.Features
             });
 
             if (settings.On("Config", "EnemySound"))
-                App.Audio.Play(settings.Get("General", "SelectedFilePath",
+                Audio.Play(settings.Get("General", "SelectedFilePath",
                     Path.Combine(_ctx.Directory, "Files", "Audiodateien", "she.wav")));
         }
 

@@ -11,8 +11,6 @@ using Melravel.Keybinder.Chat;
 using Melravel.Keybinder.Commands;
 using Melravel.Keybinder.Game;
 using Melravel.Keybinder.Samp;
-using ArgumentException = System.ArgumentException;
-using InvalidOperationException = System.InvalidOperationException;
 
 namespace Melravel.Keybinder.Features;
 

@@ -246,8 +246,8 @@ namespace Melravel.Keybinder.Features
         /// </summary>
         private const int Size = 8 + 128;
         private readonly BinderContext _ctx;
-        private readonly System.IO.MemoryMappedFiles.MemoryMappedFile _file;
-        private readonly System.IO.MemoryMappedFiles.MemoryMappedViewAccessor _view;
+        private readonly MemoryMappedFile _file;
+        private readonly MemoryMappedViewAccessor _view;
         private readonly Timer _update;
         private volatile bool _visible;
         private string _lastInfo = "";
@@ -255,7 +255,7 @@ namespace Melravel.Keybinder.Features
         public SprayMapFeature(BinderContext ctx)
         {
             _ctx = ctx;
-            _file = System.IO.MemoryMappedFiles.MemoryMappedFile.CreateOrOpen(MapName, Size);
+            _file = MemoryMappedFile.CreateOrOpen(MapName, Size);
             _view = _file.CreateViewAccessor(0, Size);
             _view.Write(0, Magic);
             _view.Write(4, 0);
@@ -265,7 +265,7 @@ namespace Melravel.Keybinder.Features
                 ToggleAsync, "/spraymap", "/smap");
         }
 
-        private Task ToggleAsync(Commands.CommandContext _)
+        private Task ToggleAsync(CommandContext _)
         {
             _visible = !_visible;
             if (_visible)

@@ -84,7 +84,7 @@ namespace Melravel.Keybinder.Features
             {
                 // Logged and swallowed so one failing check does not end the loop.
                 try { await CheckAsync().ConfigureAwait(false); }
-                catch (Exception ex) { App.Log.Error("Systeme", ex); }
+                catch (Exception ex) { Log.Error("Systeme", ex); }
                 await Task.Delay(500).ConfigureAwait(false);
             }
         }

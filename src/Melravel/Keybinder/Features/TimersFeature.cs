@@ -139,7 +139,7 @@ namespace Melravel.Keybinder.Features
             { _ctx.Chat.Info("Du kannst ein Erste-Hilfe-Paket erst ab 94 HP nutzen."); return; }
 
             string me = _ctx.Samp.PlayerName;
-            var used = new System.Threading.Tasks.TaskCompletionSource<bool>();
+            var used = new TaskCompletionSource<bool>();
             Action<string> watch = line =>
             {
                 if (line.StartsWith("* " + me + " benutzt ein Erste-Hilfe-Paket", StringComparison.OrdinalIgnoreCase)

@@ -27,10 +27,10 @@ namespace Melravel.Keybinder.Features
             _ctx = ctx;
             ctx.Commands.Register("Update installieren / nach Updates suchen", UpdateAsync, "/update");
             // 20 s after connecting, announce any pending update.
-            ctx.Game.Connected += s => System.Threading.Tasks.Task.Delay(20000).ContinueWith(_ => AnnounceIngame());
+            ctx.Game.Connected += s => Task.Delay(20000).ContinueWith(_ => AnnounceIngame());
             // First check after 15 s, then every 900000 ms = 15 min. The timer does not wait for a
             // check to finish, so _busy keeps them from overlapping.
-            _timer = new System.Threading.Timer(_ => System.Threading.Tasks.Task.Run(() => CheckAsync()), null, 15000, 900000);
+            _timer = new Timer(_ => Task.Run(() => CheckAsync()), null, 15000, 900000);
         }
 
         private async Task CheckAsync()
@@ -42,13 +42,13 @@ namespace Melravel.Keybinder.Features
                 if (Updater.Pending != null) { AnnounceIngame(); return; }
                 string version = await Updater.CheckAsync(_ctx.Settings.UpdateUrl).ConfigureAwait(false);
                 if (version == null) return;
-                App.Log.Info("Update " + version + " gefunden (installiert: " + Updater.Current.ToString(3) + ")");
+                Log.Info("Update " + version + " gefunden (installiert: " + Updater.Current.ToString(3) + ")");
                 bool ok = await Updater.DownloadAsync(_ctx.Settings.UpdateUrl, version).ConfigureAwait(false);
                 if (!ok) return;
                 Ready?.Invoke(version);
                 AnnounceIngame();
             }
-            catch (Exception ex) { App.Log.Error("Update-Pruefung", ex); }
+            catch (Exception ex) { Log.Error("Update-Pruefung", ex); }
             finally { Interlocked.Exchange(ref _busy, 0); }
         }
 
@@ -77,7 +77,7 @@ namespace Melravel.Keybinder.Features
                 { _ctx.Chat.Info("Das Update konnte nicht heruntergeladen werden. Versuche es später erneut."); return; }
             }
             _ctx.Chat.Info("Update {S}" + Updater.Pending + "{P} wird installiert - der Binder startet neu. Das Ingame-Menü wird beim nächsten GTA-Start aktualisiert.");
-            await System.Threading.Tasks.Task.Delay(500).ConfigureAwait(false);
+            await Task.Delay(500).ConfigureAwait(false);
             // The binder is shut down only after a successful install.
             if (Updater.InstallNow()) Program.Shutdown();
             else _ctx.Chat.Info("Das Update konnte nicht installiert werden (Details im Log).");
