@@ -102,7 +102,7 @@ class Handler(BaseHTTPRequestHandler):
     # --- plumbing -----------------------------------------------------------------------------
 
     def log_message(self, fmt, *args):
-        pass            # one line per request is printed in finish_request_log instead
+        pass            # one line per request is printed in log_line instead
 
     def send(self, status, body, ctype="text/plain; charset=utf-8", mtime=None):
         if isinstance(body, str):

@@ -342,8 +342,7 @@ static int parse_key(const char *s, int *mods)
     uint32_t c = next_utf8(&p);
     if (*p) return -1;
     if (c < 0x80 && isalpha((int)c)) return toupper((int)c);   /* letters: the key, not Shift+key */
-    int vk = de_vk_for_char(c, mods);
-    return vk;
+    return de_vk_for_char(c, mods);
 }
 
 /* ---------------------------------------------------------------- chat log and chat */
@@ -916,26 +915,26 @@ static int run_thread(uint32_t start, uint32_t param, uint32_t *exit_code)
     if (!valid(a, 3) || c[a - start] != 0xC2 || c[a - start + 1] != 0x04) return -1;
     uint32_t arg[16];
     for (int i = 0; i < n; i++) arg[i] = push[n - 1 - i];   /* call order */
-    static char s1[4200], s2[4200], s3[200], s4[200];
+    static char text[4200], caption[4200], button1[200], button2[200];
     switch (func - SAMP_BASE) {
     case F_ADD_TO_CHAT:
         if (n < 2) return -1;
-        read_str(arg[1], s1, sizeof s1);
-        add_chat_line(s1);
+        read_str(arg[1], text, sizeof text);
+        add_chat_line(text);
         return 0;
     case F_SEND_SAY:
     case F_SEND_COMMAND:
         if (n < 1) return -1;
-        read_str(arg[0], s1, 4096);
-        run_send(func - SAMP_BASE, s1);
+        read_str(arg[0], text, 4096);
+        run_send(func - SAMP_BASE, text);
         return 0;
     case F_SHOW_DIALOG:
         if (n < 7 || !has_ecx || ecx != dialog) return -1;
-        read_str(arg[2], s2, 65);
-        read_str(arg[3], s1, 4096);
-        read_str(arg[4], s3, sizeof s3);
-        read_str(arg[5], s4, sizeof s4);
-        show_dialog(arg[0], arg[1], s2, s1, s3, s4, arg[6]);
+        read_str(arg[2], caption, 65);
+        read_str(arg[3], text, 4096);
+        read_str(arg[4], button1, sizeof button1);
+        read_str(arg[5], button2, sizeof button2);
+        show_dialog(arg[0], arg[1], caption, text, button1, button2, arg[6]);
         return 0;
     case F_SET_CHECKPOINT:
         if (n < 2 || !has_ecx || !valid(arg[0], 12) || !valid(arg[1], 12)) return -1;

@@ -59,8 +59,8 @@ namespace Melravel.Keybinder.App
             Controls.Add(top);
 
             var menu = new ContextMenuStrip();
-            var open2 = menu.Items.Add("Menü öffnen", null, (_, _) => OpenMenu());
-            open2.Font = new Font(open2.Font, FontStyle.Bold);
+            var openItem = menu.Items.Add("Menü öffnen", null, (_, _) => OpenMenu());
+            openItem.Font = new Font(openItem.Font, FontStyle.Bold);
             menu.Items.Add("Log anzeigen", null, (_, _) => ShowFromTray());
             menu.Items.Add(new ToolStripSeparator());
             // Setting _exiting lets OnFormClosing pass this close through instead of hiding.

@@ -256,13 +256,13 @@ namespace Melravel.Keybinder.Features
             if (!remaining.Success) return;
             int seconds = int.Parse(remaining.Groups[1].Value);
             // Example: 125 seconds gives "2 Minuten und 5 Sekunden".
-            string where = seconds < 60
+            string jailTime = seconds < 60
                 ? "sitzt noch " + seconds + " Sekunden im Knast."
                 : "sitzt noch " + (seconds / 60) + " Minuten und " + (seconds % 60) + " Sekunden im Knast.";
             // Locally the leading "s" is capitalised to start a sentence; in a channel the text
             // follows the channel prefix.
-            if (channel == null) _ctx.Chat.Info("S" + where.Substring(1));
-            else _ctx.Chat.Send(channel + " " + where);
+            if (channel == null) _ctx.Chat.Info("S" + jailTime.Substring(1));
+            else _ctx.Chat.Send(channel + " " + jailTime);
         }
 
         private Task SelectLineAsync(int line) => _bus.SelectLineAsync(line);

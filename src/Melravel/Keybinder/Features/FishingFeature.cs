@@ -88,16 +88,16 @@ namespace Melravel.Keybinder.Features
         }
 
         /// <summary>Liste per Befehl (/fishes bzw. /cooked) auslesen.</summary>
-        private async Task<List<Match>> ReadListAsync(string command, Regex line)
+        private async Task<List<Match>> ReadListAsync(string command, Regex pattern)
         {
             // Collection starts before the command is sent, so replies that arrive at once are not
             // missed. Lines that don't match are dropped.
             var buffer = _ctx.ChatLog.CollectAsync(600);
             _ctx.Chat.Send(command);
             var result = new List<Match>();
-            foreach (string l in await buffer.ConfigureAwait(false))
+            foreach (string line in await buffer.ConfigureAwait(false))
             {
-                var m = line.Match(l);
+                var m = pattern.Match(line);
                 if (m.Success) result.Add(m);
             }
             return result;
@@ -163,17 +163,17 @@ namespace Melravel.Keybinder.Features
                     else if (line.Contains("Du kannst nur 5"))
                     {
                         var fishes = await ReadListAsync("/fishes", FishLine).ConfigureAwait(false);
-                        Match heaviest = null;
+                        Match lightest = null;
                         // Because of <=, this picks the lowest LBS value, and the later fish wins
                         // on ties.
                         foreach (var f in fishes)
-                            if (heaviest == null || int.Parse(f.Groups[3].Value) <= int.Parse(heaviest.Groups[3].Value))
-                                heaviest = f;
-                        if (heaviest != null)
+                            if (lightest == null || int.Parse(f.Groups[3].Value) <= int.Parse(lightest.Groups[3].Value))
+                                lightest = f;
+                        if (lightest != null)
                         {
-                            _ctx.Chat.Send($"/releasefish {heaviest.Groups[1].Value}");
-                            _ctx.Chat.Info($"Du hast ein/e {heaviest.Groups[2].Value} mit " +
-                                           $"{heaviest.Groups[3].Value} LBS weggefeuert.");
+                            _ctx.Chat.Send($"/releasefish {lightest.Groups[1].Value}");
+                            _ctx.Chat.Info($"Du hast ein/e {lightest.Groups[2].Value} mit " +
+                                           $"{lightest.Groups[3].Value} LBS weggefeuert.");
                         }
                         // This is set even when the list came back empty and nothing was released.
                         count = 4;

@@ -221,10 +221,10 @@ namespace Melravel.Keybinder.Features
             var stats = _ctx.Stats;
             var settings = _ctx.Settings;
             stats.AddKill();
-            var kd = stats.DailyKills;
+            var dk = stats.DailyKills;
             var dd = stats.DailyDeaths;
             var detail = victim.Length > 0 ? " {P}Opfer: {S}" + victim + (weapon.Length > 0 ? "{P} (" + "{S}" + weapon + "{P})" : "") : "";
-            _ctx.Chat.Info("{S}Tagesstatistik{P} Kills: {S}" + kd + "{P} Tode: {S}" + dd + "{P} Tages-KD: {S}" + StatsStore.Ratio(kd, dd) + detail);
+            _ctx.Chat.Info("{S}Tagesstatistik{P} Kills: {S}" + dk + "{P} Tode: {S}" + dd + "{P} Tages-KD: {S}" + StatsStore.Ratio(dk, dd) + detail);
 
             const string section = "Killsprüche";
             SendRandom("/f", victim, weapon, new (bool Enabled, string Text)[]
@@ -266,9 +266,9 @@ namespace Melravel.Keybinder.Features
             var stats = _ctx.Stats;
             var settings = _ctx.Settings;
             stats.AddDeath();
-            var kd = stats.DailyKills;
+            var dk = stats.DailyKills;
             var dd = stats.DailyDeaths;
-            _ctx.Chat.Info("{S}Tagesstatistik{P} Tode: {S}" + dd + "{P} Kills: {S}" + kd + "{P} Tages-KD: {S}" + StatsStore.Ratio(kd, dd));
+            _ctx.Chat.Info("{S}Tagesstatistik{P} Tode: {S}" + dd + "{P} Kills: {S}" + dk + "{P} Tages-KD: {S}" + StatsStore.Ratio(dk, dd));
 
             if (settings.On("Config", "Deathspruchon"))
             {

@@ -81,7 +81,7 @@ namespace Melravel.Keybinder.Game
             }
             catch (Win32Exception ex)
             {
-                Wait("GTA gefunden, Module nicht lesbar: " + ex.Message);
+                LogWaitReason("GTA gefunden, Module nicht lesbar: " + ex.Message);
                 return null;
             }
             catch (InvalidOperationException)
@@ -91,7 +91,7 @@ namespace Melravel.Keybinder.Game
             }
             if (samp == null)
             {
-                Wait("GTA gefunden, samp.dll ist noch nicht geladen");
+                LogWaitReason("GTA gefunden, samp.dll ist noch nicht geladen");
                 return null;
             }
 
@@ -103,7 +103,7 @@ namespace Melravel.Keybinder.Game
             }
             catch (GameMemoryException ex)
             {
-                Wait(ex.Message);
+                LogWaitReason(ex.Message);
                 return null;
             }
             try
@@ -115,7 +115,7 @@ namespace Melravel.Keybinder.Game
                 if (version == 0)
                 {
                     memory.Dispose();
-                    Wait($"Unbekannte SA-MP-Version (Einsprungpunkt 0x{entryPoint:X}), unterstützt wird 0.3.7 R1 bis R4");
+                    LogWaitReason($"Unbekannte SA-MP-Version (Einsprungpunkt 0x{entryPoint:X}), unterstützt wird 0.3.7 R1 bis R4");
                     return null;
                 }
                 _waitReason = null;
@@ -124,12 +124,12 @@ namespace Melravel.Keybinder.Game
             catch (GameMemoryException ex)
             {
                 memory.Dispose();
-                Wait("samp.dll nicht lesbar: " + ex.Message);
+                LogWaitReason("samp.dll nicht lesbar: " + ex.Message);
                 return null;
             }
         }
 
-        private void Wait(string reason)
+        private void LogWaitReason(string reason)
         {
             if (reason == _waitReason) return;
             _waitReason = reason;

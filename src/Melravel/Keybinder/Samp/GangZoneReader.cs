@@ -111,22 +111,22 @@ namespace Melravel.Keybinder.Samp
             List<GangZone> list = new List<GangZone>();
             for (int i = 0; i < MaxZones; i++)
             {
-                uint pGrid = ToUInt32(block, i * 4);
+                uint zonePtr = ToUInt32(block, i * 4);
                 uint flag = ToUInt32(block, MaxZones * 4 + i * 4);
                 // A flag must be 0 or 1, and the pointer must be non-zero exactly when the flag is
                 // 1. One mismatch rejects the whole candidate.
-                if (flag > 1 || (pGrid != 0) != (flag == 1))
+                if (flag > 1 || (zonePtr != 0) != (flag == 1))
                 {
                     return null;
                 }
-                if (pGrid == 0)
+                if (zonePtr == 0)
                 {
                     continue;
                 }
                 byte[] raw;
                 try
                 {
-                    raw = m.Read(pGrid, 24);
+                    raw = m.Read(zonePtr, 24);
                 }
                 catch (Game.GameMemoryException)
                 {
