@@ -16,7 +16,7 @@ namespace Melravel.Tests
 {
     /// <summary>
     /// The maps the in-game menu reads. Mono keeps named memory maps inside the process (another
-    /// process cannot open them, checked), and the features write nothing else, so these tests run
+    /// process cannot open them), and the features write nothing else, so these tests run
     /// the features in the test process, against the game and API stand-ins.
     /// </summary>
     public class MapPublishingTests

@@ -98,8 +98,7 @@ namespace Melravel.Keybinder
         public static void Restart()
         {
             // The new process must not find this one's instance handle.
-            var mutex = Interlocked.Exchange(ref _mutex, null);
-            mutex?.Dispose();
+            Interlocked.Exchange(ref _mutex, null)?.Dispose();
             try
             {
                 var arguments = string.Join(" ", Array.ConvertAll(_args, a => "\"" + a + "\""));

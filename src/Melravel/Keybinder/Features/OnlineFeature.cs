@@ -150,8 +150,7 @@ internal sealed class OnlineFeature : IDisposable
         try
         {
             var response = await Api.GetAsync(Api.Base + $"get_newmessages.php?last_id={_lastMessageId}&securekey={Api.Encode(_secureKey)}&username={Api.Encode(_ctx.Samp.PlayerName)}").ConfigureAwait(false);
-            var messages = Objects(response);
-            foreach (var msg in messages)
+            foreach (var msg in Objects(response))
             {
                 _ctx.Chat.Raw($"{{{_ctx.Settings.NameColor}}}{_ctx.Settings.ChatName}-Chat: {{P}}{Str(msg, "sender")}: {Str(msg, "message")}");
                 // The cursor follows the last numeric id in response order. Entries without a numeric

@@ -43,8 +43,7 @@ namespace Melravel.Keybinder.Features
                 string version = await Updater.CheckAsync(_ctx.Settings.UpdateUrl).ConfigureAwait(false);
                 if (version == null) return;
                 Log.Info("Update " + version + " gefunden (installiert: " + Updater.Current.ToString(3) + ")");
-                bool ok = await Updater.DownloadAsync(_ctx.Settings.UpdateUrl, version).ConfigureAwait(false);
-                if (!ok) return;
+                if (!await Updater.DownloadAsync(_ctx.Settings.UpdateUrl, version).ConfigureAwait(false)) return;
                 Ready?.Invoke(version);
                 AnnounceIngame();
             }
