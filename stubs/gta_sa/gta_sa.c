@@ -4,7 +4,7 @@
  * remote-thread call stub, handles the chat input and writes the SA-MP chat log. The tester plays
  * the player and the server on the console (stdin, one command a line; `help` lists them).
  * The Windows API stand-in (stubs/winapi) talks to it over $WINSTUB_DIR/game.sock; key events go
- * to the binder's low-level keyboard hooks on $WINSTUB_DIR/hook-*.sock first (stubs/PROTOCOL). */
+ * to the binder's low-level keyboard hooks on $WINSTUB_DIR/hook-*.sock first (README.md). */
 #define _GNU_SOURCE
 #include <ctype.h>
 #include <dirent.h>
@@ -34,7 +34,7 @@
 #define MAP_FIXED_NOREPLACE 0x100000
 #endif
 
-/* ---- Address space (PROTOCOL: samp.dll file mapping, gta_sa.exe static data, heap arena) ---- */
+/* ---- Address space (README.md: samp.dll file mapping, gta_sa.exe static data, heap arena) ---- */
 #define SAMP_BASE   0x10000000u
 #define SAMP_SIZE   0x00300000u
 #define GTA_START   0x00400000u

@@ -360,7 +360,7 @@ namespace Melravel.Keybinder.App
                     {
                         using (var wc = new WebClient())
                         {
-                            wc.Headers[HttpRequestHeader.UserAgent] = "Mozilla/4.0 (compatible; Win32; WinHttp.WinHttpRequest.5)";
+                            wc.Headers[HttpRequestHeader.UserAgent] = Api.UserAgent;
                             wc.DownloadFile(source + name, staging);
                         }
                         // This catches e.g. an error page returned with a success status.
